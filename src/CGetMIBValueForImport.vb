@@ -76,8 +76,8 @@ Public Class CGetMibValueForImport
         Dim targetSettingList As CSnmpSettingCollection = Me.getSnmpSettingList(hostAddress)
 
         ' Candidates are tried in this order: matching entries of SnmpSettingList in list order,
-        ' then SnmpSetting, then the "public"/161 default. An unset SnmpSetting arrives as Nothing
-        ' and is skipped here, as is any port outside 1 to 65535.
+        ' then SnmpSetting when it is set, then the "public"/161 default. Any port outside 1 to
+        ' 65535 is skipped here.
         For Each setting As CSnmpSetting In targetSettingList
             If setting Is Nothing OrElse setting.Port <= 0 OrElse setting.Port > 65535 Then
                 Continue For
@@ -240,8 +240,8 @@ Public Class CGetMibValueForImport
             End If
         Next
 
-        ' Added even when Nothing, since the loop skips such entries.
-        settingCollection.Add(Me.m_SnmpSetting)
+        ' The collection refuses Nothing, so an unset SnmpSetting is left out.
+        If Me.m_SnmpSetting IsNot Nothing Then settingCollection.Add(Me.m_SnmpSetting)
         settingCollection.Add(Me.getDefaultSnmpSetting())
 
         Return settingCollection
