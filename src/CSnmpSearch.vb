@@ -233,6 +233,7 @@ Public Class CSnmpSearch
             Exit Function
         End If
 
+        setHostAddress(SNMPDevice)
         m_DiscovertIpList.Add(SNMPDevice.IPAddress)
         RaiseEvent OnFoundEvent(SNMPDevice)
     End Function
