@@ -7,6 +7,7 @@ Namespace Global.DRADEVIO.bt.psa.v3.Library.Sdk2UPnP
 ''' Each Execute creates a new Upnp searcher and registers its own handler on it.
 ''' </summary>
 Public Class CSearch
+    Public Event OnFoundEvent(ByVal SNMPDevice As Setting.CSNMPDevice)
 
     Private m_Sdk2Search As Upnp
 
@@ -21,7 +22,12 @@ Public Class CSearch
     End Sub
 
     Private Function m_Sdk2Search_SearchCallback(ByVal sender As Object, ByVal e As cEventArgs_Search) As Integer
-
+        ' Replies without an IP address are dropped, and the function returns 0.
+        If e.deviceInfo.IPAddress Is Nothing Then Exit Function
+        Dim SNMPDevice As New Setting.CSNMPDevice()
+        SNMPDevice.IPAddress = e.deviceInfo.IPAddress
+        SNMPDevice.MacAddress = e.deviceInfo.MacAddress
+        RaiseEvent OnFoundEvent(SNMPDevice)
     End Function
 
 End Class
