@@ -94,7 +94,8 @@ Public Class Snmp
         Dim answer As BerItem = query(GET_PDU, oid)
         If answer Is Nothing OrElse answer.Tag <> RESPONSE_PDU Then Return Nothing
         Dim binding As List(Of BerItem) = varBind(answer)
-        If binding IsNot Nothing AndAlso valueText(binding(1)) IsNot Nothing Then Return valueText(binding(1))
+        Dim value As String = If(binding Is Nothing, Nothing, valueText(binding(1)))
+        If value IsNot Nothing Then Return value
         binding = varBind(query(GETNEXT_PDU, oid))
         If binding Is Nothing OrElse Not Ber.ToOid(binding(0).Content).StartsWith(oid.Trim("."c) & ".") Then Return Nothing
         Return valueText(binding(1))
