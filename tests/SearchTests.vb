@@ -84,6 +84,18 @@ Public Class SearchTests
     End Sub
 
     <Fact>
+    Public Sub Search_PassesOverASettingWithAMalformedAddress()
+        Dim malformed As CSnmpSetting = setting(False)
+        malformed.IPAddress = "127.0.0"
+        Dim recorder As Recorder = search(1, {}, malformed, setting(False))
+
+        Assert.True(recorder.Ended.Wait(20000))
+        Threading.Thread.Sleep(700)
+        Assert.Equal(1, recorder.EndCount)
+        Assert.Equal("mfp-one", Assert.Single(recorder.Found).SysName)
+    End Sub
+
+    <Fact>
     Public Sub CancelSearch_EndsTheSearchBeforeItsTime()
         Dim watch As Stopwatch = Stopwatch.StartNew()
         Dim recorder As Recorder = search(30, {}, setting(False), setting(False))

@@ -78,8 +78,11 @@ Public Class Snmp
         StartSearch(endpoints(addresses), discoveryMessage(nextId()), BroadCastTime, isAsync, Nothing)
     End Sub
 
+    ''' <summary>
+    ''' An address that is not an IP address (the "" of a malformed setting) is no target.
+    ''' </summary>
     Private Function endpoints(ByVal addresses As String()) As IEnumerable(Of IPEndPoint)
-        Return addresses.Select(Function(a) New IPEndPoint(IPAddress.Parse(a), Port))
+        Return addresses.Where(Function(a) IPAddress.TryParse(a, Nothing)).Select(Function(a) New IPEndPoint(IPAddress.Parse(a), Port))
     End Function
 
     Private Shared Function nextId() As Integer
