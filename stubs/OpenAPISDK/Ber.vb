@@ -86,7 +86,8 @@ Friend Class Ber
     End Function
 
     Public Shared Function ToOid(ByVal content As Byte()) As String
-        Dim arcs As New List(Of Long) From {Math.Min(content(0) \ 40, 2), content(0) - Math.Min(content(0) \ 40, 2) * 40}
+        Dim first As Long = Math.Min(content(0) \ 40, 2)
+        Dim arcs As New List(Of Long) From {first, content(0) - first * 40}
         Dim arc As Long = 0
         For Each b As Byte In content.Skip(1)
             arc = (arc << 7) Or (b And &H7F)
