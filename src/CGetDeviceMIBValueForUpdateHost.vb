@@ -21,7 +21,7 @@ Public Class CGetDeviceMibValueForUpdateHost
 #End Region
 
 #Region " Constant "
-    Private Const OID_SYSOID As String = "1.3.6.1.2.1.1.2"
+    Private Const OID_SYSOID As String = "1.3.6.1.2.1.1.2.0"
     Private Const OID_SYSNAME As String = "1.3.6.1.2.1.1.5.0"
     Private Const OID_SYSDESCR As String = "1.3.6.1.2.1.1.1.0"
     ''' <summary>

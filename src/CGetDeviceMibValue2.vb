@@ -5,7 +5,7 @@
 Public Class CGetDeviceMibValue2
     Private m_SnmpSettingList As DRADEVIO.bt.psa.v3.Library.Sdk2Snmp.Setting.CSnmpSettingCollection
 
-    Private Const OID_SYSOID As String = "1.3.6.1.2.1.1.2"
+    Private Const OID_SYSOID As String = "1.3.6.1.2.1.1.2.0"
     Private Const OID_SYSNAME As String = "1.3.6.1.2.1.1.5.0"
     Private Const OID_SYSDESCR As String = "1.3.6.1.2.1.1.1.0"
     ''' <summary>
@@ -234,7 +234,7 @@ End Class
 ''' the device, not by configured ranges.
 ''' </summary>
 Public Class CGetDeviceMibValueForRegistDevice
-    Private Const OID_SYSOID As String = "1.3.6.1.2.1.1.2"
+    Private Const OID_SYSOID As String = "1.3.6.1.2.1.1.2.0"
     Private Const OID_SYSNAME As String = "1.3.6.1.2.1.1.5.0"
     Private Const OID_SYSLOCATION As String = "1.3.6.1.2.1.1.6.0"
     Private Const OID_SYSDESCR As String = "1.3.6.1.2.1.1.1.0"

@@ -26,7 +26,7 @@ Public Class CGetMibValueForImport
 #End Region
 
 #Region " Constant "
-    Private Const OID_SYSOID As String = "1.3.6.1.2.1.1.2"
+    Private Const OID_SYSOID As String = "1.3.6.1.2.1.1.2.0"
     Private Const OID_SYSNAME As String = "1.3.6.1.2.1.1.5.0"
     Private Const OID_SYSDESCR As String = "1.3.6.1.2.1.1.1.0"
     Private Const OID_PHYSADDRESS As String = "1.3.6.1.2.1.2.2.1.6.1"

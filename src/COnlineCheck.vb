@@ -8,7 +8,7 @@ Imports DRADEVIO.bt.psa.v3.Library.Sdk2Snmp.Utility
 ''' sysObjectID decides whether v3 or the community name is used for the other identity fields.
 ''' </summary>
 Public Class COnlineCheck
-    Private Const OID_SYSOID As String = "1.3.6.1.2.1.1.2"
+    Private Const OID_SYSOID As String = "1.3.6.1.2.1.1.2.0"
     Private Const OID_SYSNAME As String = "1.3.6.1.2.1.1.5.0"
     Private Const OID_SYSDESCR As String = "1.3.6.1.2.1.1.1.0"
 

@@ -30,7 +30,7 @@ Public Class CSnmpSearch
     Private Shared nCurrentSearchSettingIndex As Integer = 0
     Const DEFAULT_FILTER_STRING As String = "1.3.6.1.4.1.18334"
     'sysOID
-    Const OID_SYSOID As String = "1.3.6.1.2.1.1.2"
+    Const OID_SYSOID As String = "1.3.6.1.2.1.1.2.0"
     'sysName
     Const OID_SYSNAME As String = "1.3.6.1.2.1.1.5.0"
     'sysDescr
