@@ -67,8 +67,7 @@ Public Class CGetDeviceMibValueForUpdateHost
         Dim deviceIpAddresses As Net.IPAddress() = Nothing
 
         Try
-            ' If any one setting's address cannot be resolved, the whole call ends with Nothing
-            ' before the host itself is looked up.
+            ' A setting whose address cannot be resolved is passed over and holds no host.
             For Each oSnmpSetting As CSnmpSetting In Me.m_SnmpSettingList
                 Try
                     If oBackgroundWorker.CancellationPending Then
@@ -79,11 +78,11 @@ Public Class CGetDeviceMibValueForUpdateHost
                     End If
 
                 Catch ex As Exception
-                    Return Nothing
+                    Continue For
                 End Try
 
                 If deviceIpAddresses Is Nothing OrElse deviceIpAddresses.Length = 0 Then
-                    Return Nothing
+                    Continue For
                 End If
 
                 ' Overwrites the setting in the shared list with its first resolved address, so
@@ -149,8 +148,8 @@ Public Class CGetDeviceMibValueForUpdateHost
                 oSnmpDevice.IPAddress = devicdIpAddresses(0).ToString
             End If
 
-            ' The port is taken only from a setting with EnableV1. A range configured for v3 alone
-            ' therefore uses port 161 for its v3 requests as well.
+            ' The port is taken from a setting with EnableV1 or EnableV3, so a range configured
+            ' for v3 alone uses its own port.
             Me.m_Sdk2Snmp.Port = Me.getPort(hostAddress)
             Dim communityName As String = Me.getCommunityName(hostAddress)
             Dim username As String = Me.getUserName(hostAddress)
@@ -426,7 +425,7 @@ Public Class CGetDeviceMibValueForUpdateHost
     End Function
     Private Function getPort(ByVal hostAddress As String) As Integer
         For Each oSnmpSetting As CSnmpSetting In Me.SnmpSettingList
-            If oSnmpSetting.EnableV1 AndAlso _
+            If (oSnmpSetting.EnableV1 OrElse oSnmpSetting.EnableV3) AndAlso _
                     IPUtility.IsTargetRange(hostAddress, oSnmpSetting.IPAddress, oSnmpSetting.SubnetAddress) Then
                 Return oSnmpSetting.Port
             End If

@@ -50,12 +50,11 @@ Public Class CGetDeviceMibValue2
             Try
                 ips = Net.Dns.GetHostAddresses(bean.IPAddress)
             Catch ex As Exception
-                ' If any one setting's address cannot be resolved, the whole lookup returns
-                ' Nothing before the target itself is tried.
-                Return Nothing
+                ' A setting whose address cannot be resolved is passed over and holds no host.
+                Continue For
             End Try
             If (ips Is Nothing) OrElse (ips.Length = 0) Then
-                Return Nothing
+                Continue For
             Else
                 ' The resolved address overwrites the setting's own IPAddress. The shared
                 ' SnmpSettingList is changed in place, and every later range check compares
@@ -217,9 +216,8 @@ Public Class CGetDeviceMibValue2
     End Function
     Private Function getPort(ByVal hostAddress As String) As Integer
         For Each bean As Setting.CSnmpSetting In SnmpSettingList
-            ' The port comes only from EnableV1 settings, so a range configured for V3 alone
-            ' still gets DEFAULT_PORT.
-            If bean.EnableV1 AndAlso Utility.IPUtility.IsTargetRange(hostAddress, bean.IPAddress, bean.SubnetAddress) Then
+            ' A range configured for V3 alone gives its port too.
+            If (bean.EnableV1 OrElse bean.EnableV3) AndAlso Utility.IPUtility.IsTargetRange(hostAddress, bean.IPAddress, bean.SubnetAddress) Then
                 Return bean.Port
             End If
         Next

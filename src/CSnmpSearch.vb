@@ -150,6 +150,7 @@ Public Class CSnmpSearch
             Else
                 m_CurrentSearchSetting = SnmpSettingList(nCurrentSearchSettingIndex)
                 m_Sdk2Snmp.BroadCastTime = SearchTimeOut * 1000
+                m_Sdk2Snmp.Port = m_CurrentSearchSetting.Port
                 If m_CurrentSearchSetting.EnableV3 Then
                     m_Sdk2Snmp.Broadcast(New String() {m_CurrentSearchSetting.BroadCastAddress}, m_CurrentSearchSetting.UserName, m_CurrentSearchSetting.ContextName, True)
                 Else

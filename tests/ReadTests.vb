@@ -1,7 +1,7 @@
 ''' <summary>
 ''' J2 to J6: reading one device's identity, against the stand-in devices. Device one answers on
-''' port 161 with community public and v3 user mfpuser; device two on port 1162 with community
-''' private only; nothing answers on port 1163.
+''' ports 161 and 1161 with community public and v3 user mfpuser; device two on port 1162 with
+''' community private only; nothing answers on port 1163.
 ''' </summary>
 Public Class ReadTests
     Private Const HOST As String = "127.0.0.1"
@@ -17,6 +17,23 @@ Public Class ReadTests
             list.Add(item)
         Next
         Return list
+    End Function
+
+    ''' <summary>
+    ''' A range for v3 alone, on device one's own port 1161.
+    ''' </summary>
+    Private Shared Function v3Only() As CSnmpSetting
+        Dim setting As CSnmpSetting = range(1161, Nothing)
+        setting.EnableV1 = False
+        Return setting
+    End Function
+
+    ''' <summary>
+    ''' A range whose address does not resolve: longer than any host name may be, so it fails
+    ''' without asking a name server.
+    ''' </summary>
+    Private Shared Function unresolvable() As CSnmpSetting
+        Return New CSnmpSetting With {.IPAddress = New String("x"c, 300), .SubnetAddress = "255.0.0.0", .Port = 1163}
     End Function
 
     Private Shared Sub assertDeviceOne(ByVal device As CSNMPDevice)
@@ -58,6 +75,10 @@ Public Class ReadTests
         Assert.Equal("private", two.SnmpReadCommunityName)
         Assert.Equal("mfptwo.example.local", two.DnsHostName)
 
+        ' A range whose address does not resolve holds no host, and leaves the others in force.
+        reader = New CGetDeviceMibValue2 With {.SnmpSettingList = settings(unresolvable(), range(1162, "private", False))}
+        Assert.Equal("mfp-two", reader.GetSnmpDevice(HOST).SysName)
+
         ' With no settings, public and port 161 read device one.
         Dim one As CSNMPDevice = New CGetDeviceMibValue2().GetSnmpDevice(HOST)
         assertDeviceOne(one)
@@ -69,6 +90,11 @@ Public Class ReadTests
         one = reader.GetSnmpDevice(HOST, True)
         assertDeviceOne(one)
         Assert.Equal("mfpuser", one.SnmpV3DiscoveryUserName)
+
+        ' A range for v3 alone gives its port.
+        one = New CGetDeviceMibValue2 With {.SnmpSettingList = settings(v3Only())}.GetSnmpDevice(HOST)
+        assertDeviceOne(one)
+        Assert.Equal(1161, one.SnmpV3UdpPort)
     End Sub
 
     <Fact>
@@ -110,6 +136,13 @@ Public Class ReadTests
         Assert.Equal("localhost", one.SmbHostName)
         Assert.Equal("mfpone.example.local", one.DnsHostName)
         Assert.Equal("127.0.0.1", one.IPv4Address)
+
+        ' A range whose address does not resolve is passed over, and a range for v3 alone gives
+        ' its port.
+        reader = New CGetDeviceMibValueForUpdateHost With {.SnmpSettingList = settings(unresolvable(), v3Only())}
+        one = inWorker(False, Function(worker, e) reader.GetSnmpDevice(worker, e, HOST)).Item1
+        assertDeviceOne(one)
+        Assert.Equal(1161, one.SnmpV3UdpPort)
     End Sub
 
     <Fact>

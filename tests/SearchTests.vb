@@ -67,6 +67,15 @@ Public Class SearchTests
         ' The v3 setting's broadcast comes first, then the v1 setting's.
         Assert.Equal(Tuple.Create("127.255.255.255", True), recorder.Progress.First())
         Assert.Equal(Tuple.Create("127.255.255.255", False), recorder.Progress.Last())
+
+        ' A setting's own port: only device two answers on 1162, and only to private.
+        Dim two As CSnmpSetting = setting(False)
+        two.SubnetAddress = "255.255.255.255"
+        two.CommunityName = "private"
+        two.Port = 1162
+        recorder = search(1, {}, two)
+        Assert.True(recorder.Ended.Wait(20000))
+        Assert.Equal("mfp-two", Assert.Single(recorder.Found).SysName)
     End Sub
 
     <Fact>

@@ -8,6 +8,7 @@ Public Class UtilityTests
         Assert.Equal("192.168.1.31", New CSnmpSetting With {.IPAddress = "192.168.1.20", .SubnetAddress = "255.255.255.240"}.BroadCastAddress)
         Assert.Equal("", Utility.IPUtility.GetBroadCastAddress("192.168.1", "255.255.255.0"))
         Assert.Equal("", Utility.IPUtility.GetBroadCastAddress("192.168.1.20", "255.255.0"))
+        Assert.Equal("", Utility.IPUtility.GetBroadCastAddress("printer.office.example.com", "255.255.255.0"))
     End Sub
 
     <Fact>

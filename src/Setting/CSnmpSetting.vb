@@ -17,7 +17,7 @@ Public Class CSnmpSetting
     Public SearchAutpIp As Boolean = False
 
     ''' <summary>
-    ''' Computed on every read. It is empty when either address does not have four dotted parts.
+    ''' Computed on every read. It is empty when either address is not four dotted numbers.
     ''' </summary>
     Public ReadOnly Property BroadCastAddress() As String
         Get

@@ -13,7 +13,8 @@ Namespace Utility
         Public Shared Function GetBroadCastAddress(ByVal IP As String, ByVal Subnetmask As String) As String
             Dim tempIP() As String = IP.Split(IP_SEP)
             Dim tempSubnetmask() As String = Subnetmask.Split(IP_SEP)
-            If tempIP.Length <> 4 OrElse tempSubnetmask.Length <> 4 Then Return ""
+            ' A host name, even one of four labels, is no address.
+            If tempIP.Length <> 4 OrElse tempSubnetmask.Length <> 4 OrElse Not tempIP.Concat(tempSubnetmask).All(Function(part) Integer.TryParse(part, Nothing)) Then Return ""
             Dim RangeData(3) As String
             For i As Integer = 0 To 3
                 RangeData(i) = ApplyMask(Convert.ToInt32(tempIP(i)), Convert.ToInt32(tempSubnetmask(i))).ToString()
