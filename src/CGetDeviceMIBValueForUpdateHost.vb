@@ -150,10 +150,10 @@ Public Class CGetDeviceMibValueForUpdateHost
 
             ' The port is taken from a setting with EnableV1 or EnableV3, so a range configured
             ' for v3 alone uses its own port.
-            Me.m_Sdk2Snmp.Port = Me.getPort(hostAddress)
-            Dim communityName As String = Me.getCommunityName(hostAddress)
-            Dim username As String = Me.getUserName(hostAddress)
-            Dim contextName As String = Me.getContextName(hostAddress)
+            Me.m_Sdk2Snmp.Port = Me.getPort(oSnmpDevice.IPAddress)
+            Dim communityName As String = Me.getCommunityName(oSnmpDevice.IPAddress)
+            Dim username As String = Me.getUserName(oSnmpDevice.IPAddress)
+            Dim contextName As String = Me.getContextName(oSnmpDevice.IPAddress)
 
             oSnmpDevice.SnmpV3ContextName = contextName
             oSnmpDevice.SnmpV3DiscoveryUserName = username
@@ -180,9 +180,8 @@ Public Class CGetDeviceMibValueForUpdateHost
             End If
 
             ' In VB, comparing a String with = Nothing is also True for "", so v1 is tried
-            ' whenever the v3 read gave no MAC. searchedV3 is set only when MacAddress is
-            ' non-empty at this point.
-            If oSnmpDevice.MacAddress = Nothing OrElse oSnmpDevice.MacAddress = "" AndAlso communityName IsNot Nothing Then
+            ' whenever the v3 read gave no MAC and a community is known.
+            If (oSnmpDevice.MacAddress = Nothing OrElse oSnmpDevice.MacAddress = "") AndAlso communityName IsNot Nothing Then
                 oSnmpDevice.MacAddress = Me.m_Sdk2Snmp.PingCheckOids(oSnmpDevice.IPAddress, _
                                                                     communityName, _
                                                                     OID_PHYSADDRESS)

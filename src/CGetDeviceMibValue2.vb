@@ -100,12 +100,12 @@ Public Class CGetDeviceMibValue2
         oSnmpDevice.IPAddress = ips(0).ToString
         ' The port is set on the shared SDK object and applies to every read in this call, V3
         ' and community alike.
-        m_Sdk2Snmp.Port = getPort(hostAddress)
+        m_Sdk2Snmp.Port = getPort(oSnmpDevice.IPAddress)
 
 
-        Dim sSnmpCommunity As String = getCommunityName(hostAddress)
-        Dim userName As String = getUserName(hostAddress)
-        Dim contextName As String = getContextName(hostAddress)
+        Dim sSnmpCommunity As String = getCommunityName(oSnmpDevice.IPAddress)
+        Dim userName As String = getUserName(oSnmpDevice.IPAddress)
+        Dim contextName As String = getContextName(oSnmpDevice.IPAddress)
 
         oSnmpDevice.SnmpV3ContextName = contextName
         oSnmpDevice.SnmpV3DiscoveryUserName = userName
@@ -123,9 +123,9 @@ Public Class CGetDeviceMibValue2
         End If
 
         'SnmpV1, OR original community case.
-        If (oSnmpDevice.MacAddress = Nothing) OrElse (oSnmpDevice.MacAddress = "") AndAlso (sSnmpCommunity IsNot Nothing) Then
-            ' This runs whenever no MAC came back, which includes every call with V3 off.
-            ' Values from the V3 reads above are replaced here.
+        If ((oSnmpDevice.MacAddress = Nothing) OrElse (oSnmpDevice.MacAddress = "")) AndAlso (sSnmpCommunity IsNot Nothing) Then
+            ' This runs whenever no MAC came back and a community is known, which includes
+            ' every such call with V3 off. Values from the V3 reads above are replaced here.
             oSnmpDevice.SysDescription = m_Sdk2Snmp.PingCheckOids(oSnmpDevice.IPAddress, sSnmpCommunity, OID_SYSDESCR)
             oSnmpDevice.SysOID = m_Sdk2Snmp.PingCheckOids(oSnmpDevice.IPAddress, sSnmpCommunity, OID_SYSOID)
             oSnmpDevice.SysName = m_Sdk2Snmp.PingCheckOids(oSnmpDevice.IPAddress, sSnmpCommunity, OID_SYSNAME)

@@ -73,7 +73,7 @@ Public Class CGetMibValueForImport
         Dim searchedV3 As Boolean = False
 
         ' SnmpSettingListを取得
-        Dim targetSettingList As CSnmpSettingCollection = Me.getSnmpSettingList(hostAddress)
+        Dim targetSettingList As CSnmpSettingCollection = Me.getSnmpSettingList(oSnmpDevice.IPAddress)
 
         ' Candidates are tried in this order: matching entries of SnmpSettingList in list order,
         ' then SnmpSetting when it is set, then the "public"/161 default. Any port outside 1 to
@@ -85,9 +85,10 @@ Public Class CGetMibValueForImport
 
             Me.m_Sdk2Snmp.Port = setting.Port
 
-            ' Every candidate is first asked for sysObjectID over v3 with its user and context.
-            ' Only if that comes back empty are all values read over v1 with its community.
-            oSnmpDevice.SysOID = Me.m_Sdk2Snmp.PingCheckOids(oSnmpDevice.IPAddress, _
+            ' With enableV3, every candidate is first asked for sysObjectID over v3 with its user
+            ' and context. Only if that comes back empty are all values read over v1 with its
+            ' community.
+            If enableV3 Then oSnmpDevice.SysOID = Me.m_Sdk2Snmp.PingCheckOids(oSnmpDevice.IPAddress, _
                                                               setting.UserName, _
                                                               setting.ContextName, _
                                                              OID_SYSOID)

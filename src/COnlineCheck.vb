@@ -91,9 +91,9 @@ Public Class COnlineCheck
         ' Must be set before any query, since every query below uses this port.
         m_Sdk2Snmp.Port = m_Port
 
-        ' This v3 read doubles as a probe. A non-empty sysObjectID keeps v3 for the identity
-        ' fields; otherwise they are all read again with the community name.
-        devInfo.SysOID = m_Sdk2Snmp.PingCheckOids(devInfo.IPAddress, UserName, ContextName, OID_SYSOID)
+        ' With enableV3, this v3 read doubles as a probe. A non-empty sysObjectID keeps v3 for the
+        ' identity fields; otherwise they are all read again with the community name.
+        If enableV3 Then devInfo.SysOID = m_Sdk2Snmp.PingCheckOids(devInfo.IPAddress, UserName, ContextName, OID_SYSOID)
 
         If devInfo.SysOID IsNot Nothing AndAlso Not String.Empty.Equals(devInfo.SysOID) Then
             devInfo.SysDescription = m_Sdk2Snmp.PingCheckOids(devInfo.IPAddress, UserName, ContextName, OID_SYSDESCR)

@@ -25,9 +25,9 @@ Public Class CSnmpSearch
     Public SnmpSettingList As Setting.CSnmpSettingCollection
 
     ''' <summary>
-    ''' Shared by every instance. New and Execute both reset it to zero.
+    ''' New and Execute both reset it to zero.
     ''' </summary>
-    Private Shared nCurrentSearchSettingIndex As Integer = 0
+    Private nCurrentSearchSettingIndex As Integer = 0
     Const DEFAULT_FILTER_STRING As String = "1.3.6.1.4.1.18334"
     'sysOID
     Const OID_SYSOID As String = "1.3.6.1.2.1.1.2.0"

@@ -1,4 +1,4 @@
-' CSnmpSearch keeps its setting index in a Shared field, so no two tests run at once.
+' The tests wait on the stand-in devices with time limits, so no two run at once.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
