@@ -5,6 +5,10 @@
 ''' </summary>
 Public Class ReadTests
     Private Const HOST As String = "127.0.0.1"
+    ''' <summary>
+    ''' Longer than any host name may be, so it fails without asking a name server.
+    ''' </summary>
+    Private Shared ReadOnly UNRESOLVABLE_NAME As New String("x"c, 300)
 
     Private Shared Function range(ByVal port As Integer, ByVal community As String, Optional ByVal enableV3 As Boolean = True) As CSnmpSetting
         Return New CSnmpSetting With {.IPAddress = HOST, .SubnetAddress = "255.0.0.0", .EnableV3 = enableV3,
@@ -29,11 +33,10 @@ Public Class ReadTests
     End Function
 
     ''' <summary>
-    ''' A range whose address does not resolve: longer than any host name may be, so it fails
-    ''' without asking a name server.
+    ''' A range whose address does not resolve.
     ''' </summary>
     Private Shared Function unresolvable() As CSnmpSetting
-        Return New CSnmpSetting With {.IPAddress = New String("x"c, 300), .SubnetAddress = "255.0.0.0", .Port = 1163}
+        Return New CSnmpSetting With {.IPAddress = UNRESOLVABLE_NAME, .SubnetAddress = "255.0.0.0", .Port = 1163}
     End Function
 
     Private Shared Sub assertDeviceOne(ByVal device As CSNMPDevice)
@@ -61,9 +64,8 @@ Public Class ReadTests
 
     <Fact>
     Public Sub OnlineCheck_GivesNothingForAHostNameThatDoesNotResolve()
-        ' Longer than any host name may be, so it fails without asking a name server.
         Dim check As New COnlineCheck With {.Port = 161, .UserName = "mfpuser", .ContextName = "", .CommunityName = "public"}
-        Assert.Null(check.GetSnmpDevice(New String("x"c, 300), True))
+        Assert.Null(check.GetSnmpDevice(UNRESOLVABLE_NAME, True))
     End Sub
 
     <Fact>
