@@ -60,10 +60,10 @@ Public Class CSnmpSearch
     Private m_AliveTimer As Threading.Timer
     Private m_Canceled As Boolean = False
     Private Const TIMER_INTERVAL = 500
-    Private m_DiscovertIpList As New Collections.Specialized.StringCollection
+    Private m_DiscoveredIpList As New Collections.Specialized.StringCollection
 
     Private m_CurrentProgressValue As Double
-    Private m_ProgressInclementValue As Double
+    Private m_ProgressIncrementValue As Double
 
 
     Public Sub New()
@@ -84,7 +84,7 @@ Public Class CSnmpSearch
         RemoveHandler m_Sdk2Snmp.SearchCallback, AddressOf onSEARCH_CALLBACK
         AddHandler m_Sdk2Snmp.SearchCallback, AddressOf onSEARCH_CALLBACK
         m_Sdk2Snmp.ClearDeviceList()
-        m_DiscovertIpList.Clear()
+        m_DiscoveredIpList.Clear()
 
         m_CurrentProgressValue = 0
         ' Expected timer ticks across all settings; each tick adds 100 divided by this. For
@@ -92,9 +92,9 @@ Public Class CSnmpSearch
         Dim nDelayCount As Double = (SearchTimeOut * 1000 * SnmpSettingList.Count) / TIMER_INTERVAL
         ' With no settings or a zero timeout the step is zero and progress stays at 0.
         If nDelayCount > 0 Then
-            m_ProgressInclementValue = 100 / nDelayCount
+            m_ProgressIncrementValue = 100 / nDelayCount
         Else
-            m_ProgressInclementValue = 0
+            m_ProgressIncrementValue = 0
         End If
 
         startExecute()
@@ -106,7 +106,7 @@ Public Class CSnmpSearch
     Private Sub OnTimer(ByVal state As Object)
         RaiseEvent OnNextProgress(m_CurrentSearchSetting.BroadCastAddress, m_CurrentSearchSetting.EnableV3, m_CurrentProgressValue)
 
-        m_CurrentProgressValue += m_ProgressInclementValue
+        m_CurrentProgressValue += m_ProgressIncrementValue
         ' The broadcast can outlast the estimated ticks, so progress is held at 100.
         If m_CurrentProgressValue > 100 Then
             m_CurrentProgressValue = 100
@@ -230,12 +230,12 @@ Public Class CSnmpSearch
 
         ' A device that answers several broadcasts is reported only once per Execute, keyed by its
         ' IP address.
-        If m_DiscovertIpList.Contains(SNMPDevice.IPAddress) Then
+        If m_DiscoveredIpList.Contains(SNMPDevice.IPAddress) Then
             Exit Function
         End If
 
         setHostAddress(SNMPDevice)
-        m_DiscovertIpList.Add(SNMPDevice.IPAddress)
+        m_DiscoveredIpList.Add(SNMPDevice.IPAddress)
         RaiseEvent OnFoundEvent(SNMPDevice)
     End Function
     ''' <summary>
