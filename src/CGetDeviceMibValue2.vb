@@ -45,10 +45,10 @@ Public Class CGetDeviceMibValue2
 
     Public Function GetSnmpDevice(ByVal hostAddress As String) As Setting.CSNMPDevice
         '↓ 将hostname转化为ip
-        For Each bean As Setting.CSnmpSetting In m_SnmpSettingList
+        For Each oSnmpSetting As Setting.CSnmpSetting In m_SnmpSettingList
             Dim ips() As Net.IPAddress
             Try
-                ips = Net.Dns.GetHostAddresses(bean.IPAddress)
+                ips = Net.Dns.GetHostAddresses(oSnmpSetting.IPAddress)
             Catch ex As Exception
                 ' A setting whose address cannot be resolved is passed over and holds no host.
                 Continue For
@@ -59,25 +59,25 @@ Public Class CGetDeviceMibValue2
                 ' The resolved address overwrites the setting's own IPAddress. The shared
                 ' SnmpSettingList is changed in place, and every later range check compares
                 ' against this IP.
-                bean.IPAddress = ips(0).ToString
+                oSnmpSetting.IPAddress = ips(0).ToString
             End If
         Next
         '↑ 将hostname转化为ip
-        Dim ips2() As Net.IPAddress
+        Dim targetIps() As Net.IPAddress
         Try
             ' Only the first resolved address is used, so with several records the order
             ' returned by DNS decides which one is probed.
-            ips2 = Net.Dns.GetHostAddresses(hostAddress)
+            targetIps = Net.Dns.GetHostAddresses(hostAddress)
         Catch ex As Exception
             Return Nothing
         End Try
 
 
-        If (ips2 Is Nothing) OrElse (ips2.Length = 0) Then
+        If (targetIps Is Nothing) OrElse (targetIps.Length = 0) Then
             Return Nothing
         End If
 
-        Dim targetip As String = ips2(0).ToString
+        Dim targetip As String = targetIps(0).ToString
         ' V3 is used only when some EnableV3 setting's range covers the resolved target.
         Dim enableV3 As Boolean = getEnableV3(targetip)
 
@@ -114,7 +114,7 @@ Public Class CGetDeviceMibValue2
         oSnmpDevice.SnmpUdpPort = m_Sdk2Snmp.Port
         oSnmpDevice.SnmpReadCommunityName = sSnmpCommunity
 
-        If enableV3 Then '20130201
+        If enableV3 Then
             oSnmpDevice.SysDescription = m_Sdk2Snmp.PingCheckOids(oSnmpDevice.IPAddress, userName, contextName, OID_SYSDESCR)
             oSnmpDevice.SysOID = m_Sdk2Snmp.PingCheckOids(oSnmpDevice.IPAddress, userName, contextName, OID_SYSOID)
             oSnmpDevice.SysName = m_Sdk2Snmp.PingCheckOids(oSnmpDevice.IPAddress, userName, contextName, OID_SYSNAME)
@@ -180,45 +180,45 @@ Public Class CGetDeviceMibValue2
         End If
     End Sub
     Private Function getUserName(ByVal hostAddress As String) As String
-        For Each bean As Setting.CSnmpSetting In SnmpSettingList
+        For Each oSnmpSetting As Setting.CSnmpSetting In SnmpSettingList
             ' The first matching EnableV3 setting wins, so collection order decides between
             ' overlapping ranges. The same rule holds for the context, V3 flag, community and
             ' port lookups.
-            If bean.EnableV3 AndAlso Utility.IPUtility.IsTargetRange(hostAddress, bean.IPAddress, bean.SubnetAddress) Then
-                Return bean.UserName
+            If oSnmpSetting.EnableV3 AndAlso Utility.IPUtility.IsTargetRange(hostAddress, oSnmpSetting.IPAddress, oSnmpSetting.SubnetAddress) Then
+                Return oSnmpSetting.UserName
             End If
         Next
         Return DEFAULT_V3_USERNAME
     End Function
     Private Function getContextName(ByVal hostAddress As String) As String
-        For Each bean As Setting.CSnmpSetting In SnmpSettingList
-            If bean.EnableV3 AndAlso Utility.IPUtility.IsTargetRange(hostAddress, bean.IPAddress, bean.SubnetAddress) Then
-                Return bean.ContextName
+        For Each oSnmpSetting As Setting.CSnmpSetting In SnmpSettingList
+            If oSnmpSetting.EnableV3 AndAlso Utility.IPUtility.IsTargetRange(hostAddress, oSnmpSetting.IPAddress, oSnmpSetting.SubnetAddress) Then
+                Return oSnmpSetting.ContextName
             End If
         Next
         Return DEFAULT_V3_CONTEXTNAME
     End Function
     Private Function getEnableV3(ByVal hostAddress As String) As Boolean
-        For Each bean As Setting.CSnmpSetting In SnmpSettingList
-            If bean.EnableV3 AndAlso Utility.IPUtility.IsTargetRange(hostAddress, bean.IPAddress, bean.SubnetAddress) Then
+        For Each oSnmpSetting As Setting.CSnmpSetting In SnmpSettingList
+            If oSnmpSetting.EnableV3 AndAlso Utility.IPUtility.IsTargetRange(hostAddress, oSnmpSetting.IPAddress, oSnmpSetting.SubnetAddress) Then
                 Return True
             End If
         Next
         Return False
     End Function
     Private Function getCommunityName(ByVal hostAddress As String) As String
-        For Each bean As Setting.CSnmpSetting In SnmpSettingList
-            If bean.EnableV1 AndAlso Utility.IPUtility.IsTargetRange(hostAddress, bean.IPAddress, bean.SubnetAddress) Then
-                Return bean.CommunityName
+        For Each oSnmpSetting As Setting.CSnmpSetting In SnmpSettingList
+            If oSnmpSetting.EnableV1 AndAlso Utility.IPUtility.IsTargetRange(hostAddress, oSnmpSetting.IPAddress, oSnmpSetting.SubnetAddress) Then
+                Return oSnmpSetting.CommunityName
             End If
         Next
         Return DEFAULT_V1_COMMUNITYNAME
     End Function
     Private Function getPort(ByVal hostAddress As String) As Integer
-        For Each bean As Setting.CSnmpSetting In SnmpSettingList
+        For Each oSnmpSetting As Setting.CSnmpSetting In SnmpSettingList
             ' A range configured for V3 alone gives its port too.
-            If (bean.EnableV1 OrElse bean.EnableV3) AndAlso Utility.IPUtility.IsTargetRange(hostAddress, bean.IPAddress, bean.SubnetAddress) Then
-                Return bean.Port
+            If (oSnmpSetting.EnableV1 OrElse oSnmpSetting.EnableV3) AndAlso Utility.IPUtility.IsTargetRange(hostAddress, oSnmpSetting.IPAddress, oSnmpSetting.SubnetAddress) Then
+                Return oSnmpSetting.Port
             End If
         Next
         Return DEFAULT_PORT
@@ -322,7 +322,7 @@ Public Class CGetDeviceMibValueForRegistDevice
         oSnmpDevice.OpenApiUri = m_Sdk2Snmp.PingCheckOids(oSnmpDevice.IPAddress, m_Community, OID_OAPURI)
         ' The whole device is dropped when an OpenAPI URI is reported but is judged
         ' unsupported below. For example, a path of just "/" fails, while "/api" passes.
-        If isUrlISNotSupport(oSnmpDevice.OpenApiUri) Then
+        If isUrlNotSupported(oSnmpDevice.OpenApiUri) Then
             Return Nothing
         End If
 
@@ -341,7 +341,7 @@ Public Class CGetDeviceMibValueForRegistDevice
     ''' is shorter than two characters. A blank or unparseable URI returns False, so the device
     ''' is kept.
     ''' </summary>
-    Private Shared Function isUrlISNotSupport(ByVal url As String) As Boolean
+    Private Shared Function isUrlNotSupported(ByVal url As String) As Boolean
         If (url Is Nothing) OrElse (url.Trim.Length = 0) Then
             Return False
         End If
