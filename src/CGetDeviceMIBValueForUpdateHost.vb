@@ -131,21 +131,21 @@ Public Class CGetDeviceMibValueForUpdateHost
             Dim oSnmpDevice As New CSNMPDevice
 
             ' IPアドレスを設定
-            Dim devicdIpAddresses As Net.IPAddress() = Nothing
+            Dim deviceIpAddresses As Net.IPAddress() = Nothing
 
             Try
                 ' Resolved again because this overload is public and may be given a name. When
                 ' called from the first overload it already receives an address.
-                devicdIpAddresses = System.Net.Dns.GetHostAddresses(hostAddress)
+                deviceIpAddresses = System.Net.Dns.GetHostAddresses(hostAddress)
 
             Catch ex As Exception
                 Return Nothing
             End Try
 
-            If devicdIpAddresses Is Nothing OrElse devicdIpAddresses.Length = 0 Then
+            If deviceIpAddresses Is Nothing OrElse deviceIpAddresses.Length = 0 Then
                 Return Nothing
             Else
-                oSnmpDevice.IPAddress = devicdIpAddresses(0).ToString
+                oSnmpDevice.IPAddress = deviceIpAddresses(0).ToString
             End If
 
             ' The port is taken from a setting with EnableV1 or EnableV3, so a range configured
