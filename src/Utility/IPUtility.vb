@@ -17,10 +17,10 @@ Namespace Utility
             If tempIP.Length <> 4 OrElse tempSubnetmask.Length <> 4 OrElse Not tempIP.Concat(tempSubnetmask).All(Function(part) Integer.TryParse(part, Nothing)) Then Return ""
             Dim RangeData(3) As String
             For i As Integer = 0 To 3
-                RangeData(i) = ApplyMask(Convert.ToInt32(tempIP(i)), Convert.ToInt32(tempSubnetmask(i))).ToString()
+                RangeData(i) = SetHostBits(Convert.ToInt32(tempIP(i)), Convert.ToInt32(tempSubnetmask(i))).ToString()
             Next
 
-            Return String.Join(".", RangeData)
+            Return String.Join(IP_SEP, RangeData)
         End Function
 
         ''' <summary>
@@ -34,7 +34,7 @@ Namespace Utility
             Return targetIPRange.Equals(currentIPRange)
         End Function
 
-        Private Shared Function ApplyMask(ByVal target As Integer, ByVal mask As Integer) As Integer
+        Private Shared Function SetHostBits(ByVal target As Integer, ByVal mask As Integer) As Integer
             Dim targetBits As New BitArray(New Integer() {target})
             Dim maskBits As New BitArray(New Integer() {mask})
 
@@ -46,13 +46,13 @@ Namespace Utility
             Return BitArrayToInteger(resultBits)
         End Function
 
-        Private Shared Function BitArrayToInteger(ByVal myList As BitArray) As Integer
+        Private Shared Function BitArrayToInteger(ByVal bits As BitArray) As Integer
             Dim total As Integer = 0
 
             ' Only bits 0 to 7 are read, so the high bits set by Not are dropped and the result
             ' stays within 0 to 255.
             For i As Integer = 0 To 7
-                If myList.Get(i) Then
+                If bits.Get(i) Then
                     total += Convert.ToInt32(Math.Pow(2, i))
                 End If
             Next
