@@ -1,7 +1,7 @@
 ''' <summary>
-''' J2 to J6: reading one device's identity, against the stand-in devices. Device one answers on
-''' ports 161 and 1161 with community public and v3 user mfpuser; device two on port 1162 with
-''' community private only; nothing answers on port 1163.
+''' Reading one device's identity, against the stand-in devices. Device one answers on ports 161
+''' and 1161 with community public and v3 user mfpuser; device two on port 1162 with community
+''' private only; nothing answers on port 1163.
 ''' </summary>
 Public Class ReadTests
     Private Const HOST As String = "127.0.0.1"

@@ -2,7 +2,7 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' J1 and J7: the SNMP broadcast search and the UPnP search, against the stand-in devices.
+''' The SNMP broadcast search and the UPnP search, against the stand-in devices.
 ''' </summary>
 Public Class SearchTests
     Private Class Recorder

@@ -1,5 +1,5 @@
 ''' <summary>
-''' J8: subnet arithmetic.
+''' Subnet arithmetic.
 ''' </summary>
 Public Class UtilityTests
     <Fact>
