@@ -58,7 +58,7 @@ Public Class CGetDeviceMibValueForUpdateHost
 #Region " Method "
 
     ''' <summary>
-    ''' Returns Nothing on cancellation, on any failed or empty name lookup, or on a failure inside
+    ''' Returns Nothing on cancellation, on a failed or empty lookup of the host, or on a failure inside
     ''' the second overload. The caller can tell a cancellation apart only through e.Cancel.
     ''' </summary>
     Public Function GetSnmpDevice(ByVal oBackgroundWorker As System.ComponentModel.BackgroundWorker, _
